@@ -145,9 +145,9 @@ Public Class Form1
         MainTable.Controls.Add(SummaryPanel, 0, 3)
         MainTable.Controls.Add(FooterPanel, 0, 4)
         Me.Controls.Add(MainTable)
-        ' Docking is laid out from the back of the z-order forward. The menu is kept in front so
-        ' the filled table sits below the strip rather than under it.
-        If Me.MainMenuStrip IsNot Nothing Then Me.MainMenuStrip.BringToFront()
+        ' Docking is laid out from the back of the z-order forward. The table is brought in front
+        ' so the strip is docked first and the filled table sits below it rather than under it.
+        MainTable.BringToFront()
         ' Resize can fire before the panels exist, so the first layout is forced here once they
         ' have been created.
         Form1_Resize(Nothing, Nothing)
