@@ -9,7 +9,7 @@ Public Class AboutForm
     Private LblVersion As Label
     Private BtnOk As Button
 
-    Private Sub AboutForm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Public Sub New()
         Me.Text = "このソフトについて"
         Me.FormBorderStyle = FormBorderStyle.FixedDialog
         Me.MaximizeBox = False
