@@ -580,12 +580,13 @@ Public Class Form1
                 AnalyzePdf(itemPath, Path.GetFileName(itemPath), token)
             End If
         Next
+        token.ThrowIfCancellationRequested()
     End Sub
 
     Private Sub AnalyzePdf(fullPath As String, displayPath As String, token As CancellationToken)
         ' Any exception is swallowed here, so an unreadable PDF simply adds no rows. A cancel
         ' raised inside the page loop also ends only this document; the next token check in
-        ' ProcessItems then stops the run.
+        ' ProcessItems, or the one after its last item, then stops the run.
         Try
             Using doc = PdfDocument.Open(fullPath)
                 ' Page numbers are 1-based and follow GetPages enumeration order.
