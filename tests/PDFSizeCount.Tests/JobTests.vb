@@ -152,8 +152,7 @@ Public Class JobTests
                 Dim list = Field(Of ListView)(f, "_ListView1")
                 Dim doubleClick = Sub() CallHidden(list, "OnMouseDoubleClick", New MouseEventArgs(MouseButtons.Left, 2, 5, 5, 0))
                 list.Items(1).Selected = True
-                doubleClick()
-                Dialogs(Sub() Return, Function() File.Exists(args) AndAlso File.ReadAllText(args).EndsWith(vbLf))
+                Assert.Empty(Dialogs(doubleClick, Function() File.Exists(args) AndAlso File.ReadAllText(args).EndsWith(vbLf)))
                 Assert.Equal("/A page=2 " & pdf & vbLf, File.ReadAllText(args))
                 File.Delete(pdf)
                 Assert.Equal({"ファイル不在"}, Dialogs(doubleClick))
