@@ -235,10 +235,14 @@ Public Class Form1
             Else
                 currentRootPath = Path.GetDirectoryName(droppedPaths(0))
             End If
-            ' Each drop replaces the previous results rather than adding to them.
+            ' Each drop replaces the previous results rather than adding to them. A run still going
+            ' is cancelled, and the lists are cleared under the worker's lock, so it adds no more.
+            If cts IsNot Nothing Then cts.Cancel()
             ListView1.Items.Clear()
-            allResults.Clear()
-            stats.Clear()
+            SyncLock allResults
+                allResults.Clear()
+                stats.Clear()
+            End SyncLock
             ClearRangeButtons()
             CmbFilter.Items.Clear()
             CmbFilter.Items.Add("すべて")
@@ -257,6 +261,8 @@ Public Class Form1
             ' faults or is cancelled. Me.Invoke moves the UI updates back onto the form's thread.
             Task.Run(Sub() ProcessItems(droppedPaths, token), token).ContinueWith(Sub(t)
                                                                                       Me.Invoke(Sub()
+                                                                                                    ' A run that a later drop replaced leaves the form to it.
+                                                                                                    If cts.Token <> token Then Return
                                                                                                     ProgressBar1.Visible = False
                                                                                                     BtnCancel.Enabled = False
                                                                                                     ' The task counts as cancelled because
@@ -532,9 +538,13 @@ Public Class Form1
     End Sub
 
     Private Sub BtnClear_Click(sender As Object, e As EventArgs)
+        ' A run still going is cancelled, as on a new drop, so it adds nothing after the clear.
+        If cts IsNot Nothing Then cts.Cancel()
         ListView1.Items.Clear()
-        allResults.Clear()
-        stats.Clear()
+        SyncLock allResults
+            allResults.Clear()
+            stats.Clear()
+        End SyncLock
         ClearRangeButtons()
         ' This is reset so range buttons are not built from a stale drop type.
         isPdfOnlyDrop = False
@@ -596,15 +606,15 @@ Public Class Form1
                     ' The size name is taken from the raw point dimensions, not from the rounded
                     ' millimetre values shown in the list.
                     Dim pName = PdfSizeHelper.GetPaperSizeName(pg.Width, pg.Height)
-                    stats.Add(pName)
                     ' PDF sizes are in points (1/72 inch) and an inch is 25.4 mm, so mm = pt ×
                     ' 25.4 / 72. For example, 595.28 pt gives 209.99, which rounds to 210.0.
                     Dim wMm = Math.Round(pg.Width * 25.4 / 72.0, 1)
                     Dim hMm = Math.Round(pg.Height * 25.4 / 72.0, 1)
                     Dim ri = New PageResultItem With {.FilePath = displayPath, .PageNum = pageNum, .WidthMm = wMm, .HeightMm = hMm, .SizeName = pName}
                     ' The list is filled on the worker task and read on the UI thread only after
-                    ' the continuation runs.
-                    SyncLock allResults : allResults.Add(ri) : End SyncLock
+                    ' the continuation runs. A drop or clear cancels the run before it clears the
+                    ' lists under this lock, so the check here keeps a stale page out.
+                    SyncLock allResults : token.ThrowIfCancellationRequested() : stats.Add(pName) : allResults.Add(ri) : End SyncLock
                     pageNum += 1
                 Next
             End Using

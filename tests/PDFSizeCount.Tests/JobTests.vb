@@ -115,6 +115,16 @@ Public Class JobTests
                                    End Sub, Function() Not Field(Of ProgressBar)(f, "ProgressBar1").Visible)
             Assert.Empty(captions)
             Assert.Equal("用紙サイズ集計：キャンセルされました", Field(Of Label)(f, "LblSummary").Text)
+            ' A drop during a run replaces it: only the new drop's pages are listed.
+            Dim a = MakePdf(Path.Combine(Path.GetDirectoryName(pdf), "a.pdf"), A4W, A4H)
+            Dialogs(Sub() Drop(f, pdf), Function() Field(Of ICollection)(f, "allResults").Count > 0)
+            Assert.Equal({"完了"}, Analyse(f, a))
+            Assert.Equal({"a.pdf|1|210.0|297.0|A4"}, Rows(f))
+            Assert.Equal("用紙サイズ集計：A4: 1", Field(Of Label)(f, "LblSummary").Text)
+            ' A clear during a run stops it too: nothing comes back after the clear.
+            Dialogs(Sub() Drop(f, pdf), Function() Field(Of ICollection)(f, "allResults").Count > 0)
+            Assert.Empty(Dialogs(Sub() Field(Of Button)(f, "BtnClear").PerformClick(), Function() Not Field(Of ProgressBar)(f, "ProgressBar1").Visible))
+            Assert.Empty(Rows(f))
         End Using
     End Sub
 
