@@ -13,6 +13,10 @@ Public Class Form1
     Private isPdfOnlyDrop As Boolean = False
     Private ReadOnly allResults As New List(Of PageResultItem)
     ''' <summary>
+    ''' This holds the display paths of the PDFs that could not be read, for the completion message.
+    ''' </summary>
+    Private ReadOnly failedFiles As New List(Of String)
+    ''' <summary>
     ''' This maps a size name to its page range text, for example "A4" to "1-3,5".
     ''' </summary>
     Private ReadOnly lastAnalysisResults As New Dictionary(Of String, String)
@@ -242,6 +246,7 @@ Public Class Form1
             SyncLock allResults
                 allResults.Clear()
                 stats.Clear()
+                failedFiles.Clear()
             End SyncLock
             ClearRangeButtons()
             CmbFilter.Items.Clear()
@@ -295,7 +300,8 @@ Public Class Form1
                                                                                                         UpdateFilterCombo()
                                                                                                         CreateRangeButtonsFromResults()
                                                                                                         BtnCopy.Enabled = allResults.Count > 0
-                                                                                                        MessageBox.Show("PDFの解析が完了しました。", "完了", MessageBoxButtons.OK, MessageBoxIcon.Information)
+                                                                                                        Dim failedText = If(failedFiles.Count > 0, vbCrLf & "読み込めなかったファイル：" & vbCrLf & String.Join(vbCrLf, failedFiles), "")
+                                                                                                        MessageBox.Show("PDFの解析が完了しました。" & failedText, "完了", MessageBoxButtons.OK, If(failedFiles.Count > 0, MessageBoxIcon.Warning, MessageBoxIcon.Information))
                                                                                                     End If
                                                                                                 End Sub)
                                                                                   End Sub)
@@ -594,8 +600,8 @@ Public Class Form1
     End Sub
 
     Private Sub AnalyzePdf(fullPath As String, displayPath As String, token As CancellationToken)
-        ' Any exception is swallowed here, so an unreadable PDF simply adds no rows. A cancel
-        ' raised inside the page loop also ends only this document; the next token check in
+        ' An unreadable PDF adds no rows; its path goes to failedFiles for the completion message.
+        ' A cancel raised inside the page loop ends only this document; the next token check in
         ' ProcessItems, or the one after its last item, then stops the run.
         Try
             Using doc = PdfDocument.Open(fullPath)
@@ -619,6 +625,9 @@ Public Class Form1
                 Next
             End Using
         Catch ex As Exception
+            SyncLock allResults
+                If Not token.IsCancellationRequested Then failedFiles.Add(displayPath)
+            End SyncLock
         End Try
     End Sub
 
