@@ -374,6 +374,9 @@ Public Class Form1
         Dim sz = btn.Tag.ToString()
         If lastAnalysisResults.ContainsKey(sz) Then
             Clipboard.SetText(lastAnalysisResults(sz))
+            ' A click while the button still shows the copied state copies again but keeps the
+            ' first click's timer, which restores the real text and colour.
+            If btn.Text = "コピーしました！" Then Return
             Dim originalText = btn.Text
             Dim originalColor = btn.BackColor
             btn.Text = "コピーしました！"
