@@ -419,6 +419,8 @@ Public Class Form1
 
     Private Sub ClearRangeButtons()
         lastAnalysisResults.Clear()
+        ' Clear alone keeps the removed buttons' window handles and fonts, so they are disposed.
+        For Each c In FlowRangeButtons.Controls.Cast(Of Control)().ToList() : c.Dispose() : c.Font.Dispose() : Next
         FlowRangeButtons.Controls.Clear()
         FlowRangeButtons.Visible = False
     End Sub
