@@ -326,7 +326,7 @@ Public Class Form1
         Dim existing = allResults.Select(Function(x) x.SizeName).Distinct().ToList()
         ' This uses the same ordering as the range buttons, so the filter list and the buttons
         ' line up.
-        Dim order = New String() {"A0", "A1", "A2", "A3", "A4", "A5", "B0", "B1", "B2", "B3", "B4", "B5", "規格外"}.Where(Function(s) existing.Contains(s)).ToList()
+        Dim order = PdfSizeHelper.SizeOrder.Where(Function(s) existing.Contains(s)).ToList()
         For Each s In existing : If Not order.Contains(s) Then order.Add(s)
         Next
         CmbFilter.Items.Clear()
@@ -351,7 +351,7 @@ Public Class Form1
         Next
         ' Known sizes come first in a fixed A-then-B order. Any other names follow in the order
         ' they were first seen.
-        Dim order = New String() {"A0", "A1", "A2", "A3", "A4", "A5", "B0", "B1", "B2", "B3", "B4", "B5", "規格外"}.Where(Function(k) rangesBySize.ContainsKey(k)).ToList()
+        Dim order = PdfSizeHelper.SizeOrder.Where(Function(k) rangesBySize.ContainsKey(k)).ToList()
         For Each k In rangesBySize.Keys : If Not order.Contains(k) Then order.Add(k)
         Next
         For Each s In order
